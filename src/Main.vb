@@ -125,6 +125,7 @@ Public Class Main
             Functions.RegisterCallout(GetType(Callouts.Terror.ActiveShooter))
             Functions.RegisterCallout(GetType(Callouts.Traffic.TractorOnHighway))
             Functions.RegisterCallout(GetType(Callouts.Traffic.DogRescue))
+            Functions.RegisterCallout(GetType(Callouts.Disturbance.Demo))
             Game.LogTrivial("[GarmeMexs - Main] callouts registered successfully.")
         Catch ex As Exception
             Game.LogTrivial("[GarmeMexs - Main] Error registering callouts: " & ex.Message)

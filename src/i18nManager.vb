@@ -66,6 +66,7 @@ Public Class i18nManager
         {"illegal_parking_call_tow", "Please call a tow truck via the backup menu to remove the vehicle."},
         {"illegal_parking_go_to_vehicle", "Drive to the illegally parked vehicle."},
         {"illegal_parking_left_area", "You have left the area. Callout ended."},
+        {"illegal_parking_towed", "The vehicle has been towed away. Callout completed!"},
         {"menu_towtruck", "Tow Truck Services"},
         {"menu_tow_nearest", "Tow Nearest Vehicle"},
         {"notify_tow_requested", "Tow truck requested. The nearest vehicle will be towed."},
