@@ -37,7 +37,7 @@ Public Class PluginTests
         Expect("[host] unknown callout: Brawl")
         Run("duty on")
         Expect("[notify] GarmeMexs loaded – press F7 to open the menu. F7")
-        For Each name In {"IllegalStreetRace", "IllegalParking", "RecklessDriving", "BridgeAttack", "Brawl", "ActiveShooter", "TractorOnHighway", "DogRescue"}
+        For Each name In {"IllegalStreetRace", "IllegalParking", "RecklessDriving", "BridgeAttack", "Brawl", "ActiveShooter", "TractorOnHighway", "DogRescue", "Demo"}
             Run("callout " & name, "decline")
             Assert.Single(Lines(), Function(l) l.Contains("callout registered: " & name))
         Next

@@ -563,8 +563,17 @@ Namespace Rage
             End Get
         End Property
 
+        Private Shared shownSubtitle As String
+        Private Shared shownHelp As String
+
         Friend Shared Sub Print(tag As String, text As String)
             Console.WriteLine("[" & tag & "] " & text)
+        End Sub
+
+        ''' <summary>A subtitle or help text shown again while it is on screen prints nothing new.</summary>
+        Private Shared Sub Show(tag As String, text As String, ByRef shown As String)
+            If text <> shown Then Print(tag, text)
+            shown = text
         End Sub
 
         Public Shared Sub LogTrivial(text As String)
@@ -580,15 +589,15 @@ Namespace Rage
         End Sub
 
         Public Shared Sub DisplaySubtitle(text As String)
-            Print("subtitle", text)
+            Show("subtitle", text, shownSubtitle)
         End Sub
 
         Public Shared Sub DisplaySubtitle(text As String, duration As Integer)
-            Print("subtitle", text)
+            Show("subtitle", text, shownSubtitle)
         End Sub
 
         Public Shared Sub DisplayHelp(text As String)
-            Print("help", text)
+            Show("help", text, shownHelp)
         End Sub
 
         Public Shared Function IsKeyDown(key As Keys) As Boolean
