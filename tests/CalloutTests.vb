@@ -19,20 +19,6 @@ Public Class CalloutTests
         Next
     End Sub
 
-    ''' <summary>The scenario is random: offers again until the wanted one comes, then accepts it.</summary>
-    Private Sub OfferParking(mass As Boolean)
-        Run("duty on")
-        For attempt = 1 To 40
-            Run("callout IllegalParking")
-            If Lines().Last(Function(l) l.Contains("[callout] offered")).Contains("(910.04, 3.01, 78.76)") = mass Then
-                Run("accept")
-                Return
-            End If
-            Run("decline")
-        Next
-        Assert.Fail("scenario never offered")
-    End Sub
-
     <Fact>
     Public Sub StreetRaceEndsWhenEveryDriverIsOut()
         Start()

@@ -60,6 +60,20 @@ Public MustInherit Class HostTest
         Return offered
     End Function
 
+    ''' <summary>The scenario is random: offers again until the wanted one comes, then accepts it.</summary>
+    Protected Sub OfferParking(mass As Boolean)
+        Run("duty on")
+        For attempt = 1 To 40
+            Run("callout IllegalParking")
+            If Lines().Last(Function(l) l.Contains("[callout] offered")).Contains("(910.04, 3.01, 78.76)") = mass Then
+                Run("accept")
+                Return
+            End If
+            Run("decline")
+        Next
+        Assert.Fail("scenario never offered")
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If loaded Then Host.Unload()
         Console.SetOut(originalOut)
