@@ -540,13 +540,14 @@ Namespace Callouts.Traffic
         End Sub
 
         ''' <summary>
-        ''' Allows one owner search at a time, none after the owner was reached, on foot, and within
-        ''' 18 m.
+        ''' Allows one owner search at a time, none after the owner was reached, none before the
+        ''' cooldown ends, on foot, and within 18 m.
         ''' </summary>
         Private Function CanStartOwnerSearch() As Boolean
             If Not calloutActive OrElse dogRescued OrElse dogDied Then Return False
             If ownerSearchRunning Then Return False
             If ownerAlreadyContacted Then Return False
+            If Game.GameTime < ownerSearchCooldownUntil Then Return False
             If Not VehicleExistsSafe(targetVehicle) Then Return False
             If Not PedExistsSafe(Player) Then Return False
             If Player.CurrentVehicle IsNot Nothing Then Return False
