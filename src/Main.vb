@@ -29,7 +29,7 @@ Public Class Main
     ''' </summary>
     Private Shared Function GetLatestVersion(program As String) As String
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-        Dim url As String = $"https://api.updates.example/getLatestVersion.php?program={program}"
+        Dim url As String = $"{LoadSetting("update_server", "https://api.updates.example")}/getLatestVersion.php?program={program}"
         Dim latestVersion As String = "Error"
         Using client As New HttpClient()
             Try
