@@ -149,7 +149,7 @@ Public Module Host
             Case "cuff", "kill"
                 Dim ped = Find(Of Ped)(argument)
                 If ped Is Nothing Then Return
-                If command = "cuff" Then ped.IsCuffed = True Else ped.Kill()
+                If command = "cuff" Then ped.Cuffed = True Else ped.Kill()
             Case "delete"
                 Dim found = World.FromHandle(UInteger.Parse(argument))
                 If TypeOf found Is Entity Then DirectCast(found, Entity).Delete()

@@ -269,7 +269,7 @@ Namespace Rage
         Public Property MaxHealth As Integer = 200
         Public Property Armor As Integer
         Public Property Accuracy As Integer
-        Public Property IsCuffed As Boolean
+        Friend Cuffed As Boolean
         Public Property BlockPermanentEvents As Boolean
         Public Property KeepTasks As Boolean
         Public Property CanRagdoll As Boolean = True
@@ -285,6 +285,12 @@ Namespace Rage
         Friend vehicle As Vehicle
         Friend seat As Integer
         Friend TaskName As String = "none"
+
+        Public ReadOnly Property IsCuffed As Boolean
+            Get
+                Return Cuffed
+            End Get
+        End Property
 
         Public ReadOnly Property IsAlive As Boolean
             Get
