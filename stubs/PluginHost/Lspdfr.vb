@@ -7,8 +7,6 @@ Imports LSPD_First_Response.[Mod].Callouts
 Namespace LSPD_First_Response
 
     Public Enum EBackupResponseType
-        Code2
-        Code3
         Pursuit
     End Enum
 
@@ -115,12 +113,9 @@ End Namespace
 Namespace LSPD_First_Response.[Mod].Callouts
 
     Public Enum CalloutProbability
-        Never
-        VeryLow
-        Low
-        Medium
-        High
-        VeryHigh
+        Low = 2
+        Medium = 3
+        High = 4
     End Enum
 
     <AttributeUsage(AttributeTargets.Class)>
@@ -147,7 +142,7 @@ Namespace LSPD_First_Response.[Mod].Callouts
         Public Property CalloutAdvisory As String = ""
 
         Protected Sub ShowCalloutAreaBlipBeforeAccepting(position As Vector3, radius As Single)
-            areaBlip = New Blip(position, radius)
+            areaBlip = New Blip(position)
         End Sub
 
         Protected Sub AddMinimumDistanceCheck(minimumDistance As Single, position As Vector3)

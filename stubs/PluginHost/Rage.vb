@@ -396,11 +396,6 @@ Namespace Rage
             Handle = World.Register(Me)
         End Sub
 
-        Public Sub New(position As Vector3, radius As Single)
-            Me.New(position)
-            Me.Radius = radius
-        End Sub
-
         Friend Sub New(entity As Entity)
             Me.New(entity.Position)
             Me.Entity = entity
@@ -408,7 +403,6 @@ Namespace Rage
 
         Public ReadOnly Property Handle As PoolHandle
         Friend ReadOnly Entity As Entity
-        Friend ReadOnly Radius As Single
         Friend Hidden As Boolean
         Public Property Color As Color = Color.White
         Public Property Scale As Single = 1
@@ -437,13 +431,11 @@ Namespace Rage
     End Class
 
     Public Enum VehicleDrivingFlags
-        None = 0
         Normal = 786603
     End Enum
 
     Public Enum VehicleManeuver
-        Wait = 1
-        HandBrakeTurnLeftAndReverse = 2
+        HandBrakeTurnLeftAndReverse = 1
     End Enum
 
     Public Enum WeaponHash
@@ -473,7 +465,7 @@ Namespace Rage
 
     Public Class WeaponDescriptor
         Public ReadOnly Asset As WeaponAsset
-        Public Property Ammo As Short
+        Public ReadOnly Ammo As Short
 
         Friend Sub New(asset As WeaponAsset, ammo As Short)
             Me.Asset = asset
