@@ -4,10 +4,6 @@ Imports Rage
 Public Class CalloutTests
     Inherits HostTest
 
-    Private Shared Function Others() As Ped()
-        Return World.GetAllPeds().Where(Function(p) Not p.IsPlayer).ToArray()
-    End Function
-
     ''' <summary>Vehicles other than the patrol car the player starts beside.</summary>
     Private Shared Function Spawned() As Vehicle()
         Return World.GetAllVehicles().Skip(1).ToArray()

@@ -26,6 +26,11 @@ Public MustInherit Class HostTest
         loaded = True
     End Sub
 
+    ''' <summary>Every ped but the player.</summary>
+    Protected Shared Function Others() As Rage.Ped()
+        Return Rage.World.GetAllPeds().Where(Function(p) Not p.IsPlayer).ToArray()
+    End Function
+
     Protected Sub Run(ParamArray commands As String())
         For Each line In commands
             Host.Execute(line)

@@ -4,10 +4,6 @@ Imports Rage
 Public Class PluginTests
     Inherits HostTest
 
-    Private Shared Function Others() As Ped()
-        Return World.GetAllPeds().Where(Function(p) Not p.IsPlayer).ToArray()
-    End Function
-
     <Fact>
     Public Sub FreshGameFolderGetsDefaultSettingsAndLanguage()
         Start()
