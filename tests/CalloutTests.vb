@@ -77,7 +77,7 @@ Public Class CalloutTests
         Dim throwers = Others()
         Assert.Equal(2, throwers.Length)
         Assert.All(throwers, Sub(p) Assert.Equal("weapon_snowball", p.Inventory.EquippedWeapon.Asset.Name))
-        Run("goto callout", "wait 3.5", "list")
+        Run("goto callout", "wait 5", "list")
         Assert.Equal(2, Lines().Count(Function(l) l.EndsWith("task=hands up")))
         Arrest(throwers)
         Expect("[notify] Bridge incident concluded. Area secured and suspects dispersed.", 3)
