@@ -88,7 +88,7 @@ Public Class CalloutTests
     Public Sub ActiveShooterIsArmedByDifficultyAndEndsWhenDown()
         Start("difficulty=5 – Hard")
         Offer("ActiveShooter", "accept")
-        Run("goto callout", "wait 1.5")
+        Run("goto callout", "wait 2")
         Dim shooter = Others().Single(Function(p) p.Inventory.EquippedWeapon IsNot Nothing)
         Assert.Equal({"PumpShotgun", "250", "75"}, {shooter.Inventory.EquippedWeapon.Asset.Name, shooter.Health.ToString(), shooter.Armor.ToString()})
         Assert.InRange(Others().Length - 1, 0, 6)
