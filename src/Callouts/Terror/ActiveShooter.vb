@@ -72,6 +72,11 @@ Namespace Callouts.Terror
                     ' amokPed.
                     SpawnAmokPed()
                     SpawnVictims()
+                    ' Without a shooter there is nothing left to respond to.
+                    If amokPed Is Nothing Then
+                        [End]()
+                        Exit While
+                    End If
                     AssignAmokTask()
                     Dim initialTarget As Ped = GetInitialTarget()
                     If initialTarget IsNot Nothing Then
@@ -217,7 +222,7 @@ Namespace Callouts.Terror
                 "HATES_PLAYER", "PRISONER"
             }
             For Each grp As String In groups
-                NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, "AMOK", grp)
+                NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, Game.GetHashKey("AMOK"), Game.GetHashKey(grp))
             Next
         End Sub
 
@@ -284,10 +289,10 @@ Namespace Callouts.Terror
 
             amokPed.RelationshipGroup = "AMOK"
             SetAmokPedHatesAllGroups()
-            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, "AMOK", "PLAYER")
-            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, "AMOK", "COP")
-            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, "AMOK", "CIVMALE")
-            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, "AMOK", "CIVFEMALE")
+            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, Game.GetHashKey("AMOK"), Game.GetHashKey("PLAYER"))
+            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, Game.GetHashKey("AMOK"), Game.GetHashKey("COP"))
+            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, Game.GetHashKey("AMOK"), Game.GetHashKey("CIVMALE"))
+            NativeFunction.CallByName(Of Boolean)("SET_RELATIONSHIP_BETWEEN_GROUPS", 5, Game.GetHashKey("AMOK"), Game.GetHashKey("CIVFEMALE"))
             NativeFunction.CallByName(Of Boolean)("SET_PED_SEEING_RANGE", amokPed.Handle.Value, 200.0F)
             NativeFunction.CallByName(Of Boolean)("SET_PED_HEARING_RANGE", amokPed.Handle.Value, 200.0F)
             NativeFunction.CallByName(Of Boolean)("SET_PED_COMBAT_MOVEMENT", amokPed.Handle.Value, 3)
