@@ -127,6 +127,15 @@ Public Class CalloutTests
     End Sub
 
     <Fact>
+    Public Sub DemoEndedBeforeItsParticipantsSpawnLeavesNobody()
+        Start("difficulty=1 – Easy")
+        Offer("Demo", "accept")
+        Run("goto callout", "wait 0.8", "end", "wait 3")
+        Expect("[callout] Demo ended")
+        Assert.Empty(Others())
+    End Sub
+
+    <Fact>
     Public Sub HardDemoEscalates()
         Start("difficulty=7 – Extremely Hard")
         Offer("Demo", "accept")

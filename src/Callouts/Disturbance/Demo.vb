@@ -270,8 +270,10 @@ Namespace Callouts.Disturbance
                     Catch
                     End Try
                     Game.DisplayHelp(i18n.GetText("demo_approach_hint"))
-                    ' The 1.5 s pause lets the hint show before spawning starts.
+                    ' The 1.5 s pause lets the hint show before spawning starts. A callout ended
+                    ' meanwhile spawns nothing.
                     GameFiber.Sleep(1500)
+                    If Not calloutActive Then Exit Sub
                     GameFiber.StartNew(AddressOf SpawnParticipants)
                     Exit Sub
                 End If
@@ -289,6 +291,8 @@ Namespace Callouts.Disturbance
 
             ' ── Demonstranten spawnen ──────────────────────────────────────────
             For i As Integer = 0 To NumDemo - 1
+                ' Cleanup has already run once the callout ended, so nothing more may spawn.
+                If Not calloutActive Then Exit Sub
                 Dim modelName = PedModels(rnd.Next(PedModels.Length))
                 ' Each walker spawns up to 4 m either way from the start in X and Y and is then
                 ' snapped to the street, so several walkers can share one street point.
@@ -318,6 +322,7 @@ Namespace Callouts.Disturbance
             ' Cops links/rechts am Anfang der Route platziert
             If NumCops > 0 Then
                 For i As Integer = 0 To NumCops - 1
+                    If Not calloutActive Then Exit Sub
                     ' Officers alternate left and right of the spawn along world X, two per row,
                     ' and each row is 3 m further back along world Y. For example, i = 5 gives
                     ' +4.5 and −6. The offsets follow the world axes, not the route direction.
@@ -341,6 +346,7 @@ Namespace Callouts.Disturbance
             Game.LogTrivial("[Demo] " & copPeds.Count.ToString() & " Cops gespawnt. Starte Route.")
 
             GameFiber.Sleep(500)
+            If Not calloutActive Then Exit Sub
             ' The fibers get copies of the lists because EndCalloutSafe clears the fields. The car
             ' drivers are added to copPeds later and are not in copsCopy, so they never get
             ' walking escort tasks and are never escalation targets.
@@ -356,6 +362,7 @@ Namespace Callouts.Disturbance
 
         Private Sub StartRouteFollowing(pts As List(Of Vector3), peds As List(Of Ped), cops As List(Of Ped))
             Game.LogTrivial("[Demo] StartRouteFollowing: peds=" & peds.Count.ToString() & " pts=" & pts.Count.ToString())
+            If Not calloutActive Then Return
             ' With no walkers or no waypoints there is nothing to march, so the callout ends at
             ' once.
             If peds.Count = 0 OrElse pts.Count = 0 Then
@@ -371,7 +378,7 @@ Namespace Callouts.Disturbance
                 Dim dir = pts(1) - pts(0)
                 ' This is the heading in degrees from the first waypoint to the second. With a
                 ' single waypoint it stays 0.
-                heading = CSng(Math.Atan2(dir.X, dir.Y) * (180.0 / Math.PI))
+                heading = CSng(Math.Atan2(-dir.X, dir.Y) * (180.0 / Math.PI))
             End If
 
             ' DebugMode: Route-Marker setzen
