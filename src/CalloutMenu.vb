@@ -253,9 +253,10 @@ Public Class CalloutMenu
 
                                Dim towDriver As New Ped("s_m_y_dockwork_01", spawnPos, spawnHeading)
                                If Not towDriver.Exists() Then
-                                   ' The truck is deleted when the driver fails, so no persistent
-                                   ' truck is left without a driver.
+                                   ' The truck is deleted and the target released when the driver
+                                   ' fails, so nothing is left persistent.
                                    towTruck.Delete()
+                                   nearestVehicle.Dismiss()
                                    Game.DisplayNotification("Tow driver could not be spawned.")
                                    Return
                                End If
@@ -458,11 +459,18 @@ Public Class CalloutMenu
             Me.OptimizeTowTruckRoute(towTruck, targetVehicle)
         Else
             Game.DisplayNotification("Coupling failed.")
+            RemoveTowTruckBlip(towTruck)
         End If
 
         ' Blinker aus
         NativeFunction.CallByName(Of Boolean)("SET_VEHICLE_INDICATOR_LIGHTS", CUInt(towTruck.Handle), 0, False)
         NativeFunction.CallByName(Of Boolean)("SET_VEHICLE_INDICATOR_LIGHTS", CUInt(towTruck.Handle), 1, False)
+
+        ' The run is over: the game may remove the truck, its driver and the target once they are
+        ' out of sight.
+        If towDriver.Exists() Then towDriver.Dismiss()
+        If towTruck.Exists() Then towTruck.Dismiss()
+        If targetVehicle.Exists() Then targetVehicle.Dismiss()
 
     End Sub
 
@@ -882,8 +890,8 @@ Public Class CalloutMenu
     End Function
 
     ''' <summary>
-    ''' This scans every vehicle with no distance cap, including the player's own. It returns
-    ''' Nothing only when the world has no vehicles.
+    ''' This scans every vehicle with no distance cap, except the player's own (the last one they
+    ''' sat in). It returns Nothing when there is no other vehicle.
     ''' </summary>
     Private Function GetNearestVehicle() As Vehicle
         Dim player = Game.LocalPlayer.Character
@@ -892,6 +900,7 @@ Public Class CalloutMenu
         Dim nearestDistance As Single = Single.MaxValue
 
         For Each veh In vehicles
+            If veh Is player.LastVehicle Then Continue For
             Dim distance = veh.Position.DistanceTo(player.Position)
             If distance < nearestDistance Then
                 nearestDistance = distance

@@ -91,7 +91,8 @@ Public Class MenuTests
     Public Sub TowTruckCouplesTheNearestVehicleAndDrivesOff()
         Start()
         Dim car = World.GetAllVehicles().Single()
-        Run("enter " & car.Handle.ToString(), "goto -350 -120 38", "leave")
+        car.Position = New Vector3(-350, -120, 38)
+        Run("goto -352 -120 38")
         TowNearestVehicle()
         Expect("LS Customs – BURTON priorisiert!", 2)
         Dim truck = World.GetAllVehicles().Single(Function(v) v.Model.Name = "towtruck")
@@ -100,12 +101,15 @@ Public Class MenuTests
         Assert.InRange(car.Position.DistanceTo(truck.Position), 1, 10)
         Assert.True(car.Position.DistanceTo(New Vector3(-350, -120, 38)) > 300)
         Expect("[notify] Vehicle coupled.")
+        Expect("heads for the tow yard on an optimized route.", 10)
+        Run("wait 0.3")
+        Assert.All({car, truck, truck.Driver}, Sub(e) Assert.False(e.IsPersistent))
     End Sub
 
     <Fact>
-    Public Sub TowTruckWithoutAnyVehicleSaysSo()
+    Public Sub TowTruckLeavesThePlayersOwnCar()
         Start()
-        Run("delete " & World.GetAllVehicles().Single().Handle.ToString())
+        Run("enter " & World.GetAllVehicles().Single().Handle.ToString(), "leave")
         TowNearestVehicle()
         Expect("[notify] No vehicle found that can be towed away.")
     End Sub

@@ -284,6 +284,7 @@ Namespace Rage
         End Property
         Friend vehicle As Vehicle
         Friend seat As Integer
+        Public ReadOnly Property LastVehicle As Vehicle
         Friend TaskName As String = "none"
 
         Public ReadOnly Property IsCuffed As Boolean
@@ -326,6 +327,7 @@ Namespace Rage
         Public Sub WarpIntoVehicle(target As Vehicle, seatIndex As Integer)
             LeaveVehicle()
             vehicle = target
+            _LastVehicle = target
             seat = seatIndex
         End Sub
 
