@@ -171,8 +171,8 @@ Public Class Main
     End Function
 
     ''' <summary>
-    ''' Splits on "+" and maps STRG and UMSCHALT to Control and Shift, so "Strg+F7" gives {Control,
-    ''' F7}. Parts that are not a Keys name are logged and skipped.
+    ''' Splits on "+" and maps STRG, UMSCHALT and ALT to the keys ControlKey, ShiftKey and Menu, so
+    ''' "Strg+F7" gives {ControlKey, F7}. Parts that are not a Keys name are logged and skipped.
     ''' </summary>
     Public Shared Function ParseHotkey(hotkey As String) As Keys()
         Dim keyStrings As String() = hotkey.Split("+"c)
@@ -181,11 +181,11 @@ Public Class Main
             Dim key = k.Trim()
             Select Case key.ToUpper()
                 Case "STRG"
-                    key = "Control"
+                    key = "ControlKey"
                 Case "UMSCHALT"
-                    key = "Shift"
+                    key = "ShiftKey"
                 Case "ALT"
-                    key = "Alt"
+                    key = "Menu"
             End Select
             Try
                 Dim parsedKey = CType([Enum].Parse(GetType(Keys), key, True), Keys)
@@ -198,9 +198,10 @@ Public Class Main
     End Function
 
     ''' <summary>
-    ''' True only when all keys are down at once. An empty array returns True.
+    ''' True only when all keys are down at once. An empty array returns False.
     ''' </summary>
     Public Shared Function IsHotkeyPressed(hotkeys As Keys()) As Boolean
+        If hotkeys.Length = 0 Then Return False
         For Each key In hotkeys
             If Not Game.IsKeyDown(key) Then Return False
         Next

@@ -32,7 +32,7 @@ Public Class MenuTests
         Start("menu_hotkey=Strg+F7")
         Run("key F7", "wait 0.2")
         ExpectNone("[menu]")
-        Run("key Control+F7")
+        Run("key ControlKey+F7")
         Expect("[menu] GarmeMexs - Main Menu")
     End Sub
 

@@ -77,8 +77,8 @@ Public Class PluginTests
     <Fact>
     Public Sub ParseHotkeyMapsGermanNamesAndSkipsUnknownParts()
         Start()
-        Assert.Equal({Keys.Control, Keys.F7}, Main.ParseHotkey("Strg+F7"))
-        Assert.Equal({Keys.Shift, Keys.F8}, Main.ParseHotkey("Umschalt + F8 + Nix"))
+        Assert.Equal({Keys.ControlKey, Keys.F7}, Main.ParseHotkey("Strg+F7"))
+        Assert.Equal({Keys.ShiftKey, Keys.Menu, Keys.F8}, Main.ParseHotkey("Umschalt + Alt + F8 + Nix"))
     End Sub
 
     <Fact>

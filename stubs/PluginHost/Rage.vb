@@ -600,9 +600,10 @@ Namespace Rage
             Show("help", text, shownHelp)
         End Sub
 
+        ''' <summary>Key codes only: a modifier mask such as Keys.Control is never down.</summary>
         Public Shared Function IsKeyDown(key As Keys) As Boolean
             SyncLock HeldKeys
-                Return HeldKeys.Contains(key)
+                Return (key And Keys.KeyCode) = key AndAlso HeldKeys.Contains(key)
             End SyncLock
         End Function
 
