@@ -112,6 +112,19 @@ Public Class CalloutTests
     End Sub
 
     <Fact>
+    Public Sub TractorDrivesToItsFirstWaypointAndEndsWhenRemoved()
+        Start()
+        Offer("TractorOnHighway", "accept")
+        Run("wait 0.5")
+        Dim tractor = Spawned().Single()
+        Dim firstWaypoints = {New Vector3(-727.2488F, -536.4643F, 25.12255F), New Vector3(-426.0375F, -1333.711F, 21.71773F), New Vector3(506.9913F, -390.474F, 36.48437F)}
+        Assert.Contains(firstWaypoints, Function(w) w.DistanceTo(tractor.Position) < 1)
+        Run("delete " & tractor.Handle.ToString())
+        Expect("[notify] Callout completed. The situation is under control.", 3)
+        Expect("[callout] TractorOnHighway ended")
+    End Sub
+
+    <Fact>
     Public Sub PeacefulDemoWalksTheRouteToItsEnd()
         Start("difficulty=1 – Easy")
         Offer("Demo", "accept")

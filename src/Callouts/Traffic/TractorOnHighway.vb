@@ -203,14 +203,16 @@ Public Class TractorOnHighway
         NativeFunction.CallByName(Of Boolean)("SET_PED_COMBAT_ATTRIBUTES", driver, 46, True)
 
         If validWaypoints IsNot Nothing AndAlso validWaypoints.Count > 0 Then
-            ' The cruise orders run on their own fiber so their 5-second sleeps do not hold up the
-            ' rest of the setup.
+            ' The drive orders run on their own fiber so waiting for each waypoint does not hold up
+            ' the rest of the setup. Once a pursuit has started, its tasks are left alone.
             GameFiber.StartNew(
                 Sub()
                     For Each wp In validWaypoints
-                        If driver.Exists AndAlso tractor.Exists Then
-                            driver.Tasks.CruiseWithVehicle(tractor, 30, CType(262710, VehicleDrivingFlags))
-                            GameFiber.Sleep(5000)
+                        If driver.Exists AndAlso tractor.Exists AndAlso Not PursuitStarted Then
+                            driver.Tasks.DriveToPosition(wp, 30, CType(262710, VehicleDrivingFlags))
+                            Do
+                                GameFiber.Sleep(5000)
+                            Loop While driver.Exists AndAlso tractor.Exists AndAlso Not PursuitStarted AndAlso tractor.DistanceTo(wp) > 20.0F
                         End If
                     Next
                 End Sub)
@@ -239,8 +241,9 @@ Public Class TractorOnHighway
     Private Sub Monitor()
         Try
             While calloutActive
-                ' This ends the monitor loop when an entity is gone.
-                If driver Is Nothing OrElse Not driver.Exists OrElse Not tractor.Exists Then
+                ' A tractor that is gone ends the callout; a missing driver is handled below.
+                If Not tractor.Exists Then
+                    EndCallout()
                     Exit While
                 End If
 
@@ -273,6 +276,7 @@ Public Class TractorOnHighway
             End While
         Catch ex As Exception
             Game.LogTrivial("[TractorOnHighway] Error in Monitor: " & ex.Message)
+            If calloutActive Then EndCallout()
         End Try
     End Sub
 
@@ -367,9 +371,9 @@ Public Class TractorOnHighway
                                         GameFiber.Sleep(rnd.Next(1000, 4000))
                                         If nearbyVehicle.Exists Then
                                             If rnd.NextDouble() < 0.5 Then
-                                                NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CInt(nearbyVehicle.Handle), 3000, "NORMAL", False)
+                                                NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CInt(nearbyVehicle.Handle), 3000, Game.GetHashKey("NORMAL"), False)
                                             Else
-                                                NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CInt(nearbyVehicle.Handle), 5000, "HELDDOWN", False)
+                                                NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CInt(nearbyVehicle.Handle), 5000, Game.GetHashKey("HELDDOWN"), False)
                                             End If
                                         End If
                                     Catch ex As Exception
