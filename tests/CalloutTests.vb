@@ -9,6 +9,12 @@ Public Class CalloutTests
         Return World.GetAllVehicles().Skip(1).ToArray()
     End Function
 
+    ''' <summary>A goto command to the point that far east of the vehicle.</summary>
+    Private Shared Function GotoBeside(vehicle As Vehicle, distance As Single) As String
+        Dim p = vehicle.Position
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "goto {0} {1} {2}", p.X + distance, p.Y, p.Z)
+    End Function
+
     Private Sub Arrest(peds As IEnumerable(Of Ped))
         For Each ped In peds
             Run("cuff " & ped.Handle.ToString())
@@ -39,10 +45,21 @@ Public Class CalloutTests
         Expect("[subtitle] Drive to the illegally parked vehicle.")
         Run("goto callout")
         Expect("[subtitle] Call a tow truck")
-        Run("enter " & car.Handle.ToString(), "goto 0 0 0")
+        Run("enter " & car.Handle.ToString(), GotoBeside(car, 100))
         Expect("[subtitle] The vehicle has been towed away. Callout completed!")
         Expect("[callout] IllegalParking ended")
         Assert.False(car.Exists())
+    End Sub
+
+    <Fact>
+    Public Sub ParkedCarCallEndsWhenThePlayerLeavesTheArea()
+        Start()
+        OfferParking(mass:=False)
+        Run("goto callout")
+        Expect("[subtitle] Call a tow truck")
+        Run(GotoBeside(Spawned().Single(), 1500))
+        Expect("[subtitle] You have left the area. Callout ended.")
+        Expect("[callout] IllegalParking ended")
     End Sub
 
     <Fact>

@@ -48,6 +48,7 @@ Namespace Callouts.Traffic
         Private CalloutVehicles As New List(Of Vehicle)
         Private CalloutBlip As Blip
         Private CalloutCenter As Vector3  ' um Verlassen-Bedingung anzupassen
+        Private playerWasNear As Boolean
 
         Private i18n As i18nManager
         Private Difficulty As Integer
@@ -201,8 +202,9 @@ Namespace Callouts.Traffic
         Public Overrides Sub Process()
             MyBase.Process()
 
-            ' Spieler / Callout zu weit?
-            If Game.LocalPlayer.Character.Position.DistanceTo(SpawnPoint) < 100.0F AndAlso Game.LocalPlayer.Character.DistanceTo(CalloutCenter) > 1000.0F Then
+            ' Spieler / Callout zu weit? Only a player who has been within 100 units can leave.
+            If Game.LocalPlayer.Character.Position.DistanceTo(SpawnPoint) < 100.0F Then playerWasNear = True
+            If playerWasNear AndAlso Game.LocalPlayer.Character.DistanceTo(CalloutCenter) > 1000.0F Then
                 EndCallout(i18n.GetText("illegal_parking_left_area"))
                 Return
             End If
