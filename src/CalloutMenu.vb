@@ -93,9 +93,9 @@ Public Class CalloutMenu
         End If
 
         Dim currentDifficulty = LoadSetting("difficulty", "2")
-        ' Difficulty is saved as its translated label. A saved value selects an item only if it
-        ' equals a label in the current language, and otherwise the initial index is kept.
-        Dim indexDiff = DifficultyItem.Collection.ToList().FindIndex(Function(x) x.ToString() = currentDifficulty)
+        ' Difficulty is saved as its translated label. It is matched by its leading number, as
+        ' the callouts read it, so a label saved in another language still selects its item.
+        Dim indexDiff = DifficultyItem.Collection.ToList().FindIndex(Function(x) x.ToString().Split(" "c)(0) = currentDifficulty.Split(" "c)(0))
         If indexDiff >= 0 Then
             DifficultyItem.Index = indexDiff
         End If

@@ -71,8 +71,8 @@ Public Class MenuTests
         Start("# my settings", "language=en", "update_server=http://127.0.0.1:1/?a=b")
         OpenSettings()
         Run("key Down", "key Right")
-        Expect("[notify] Difficulty changed to: 2 – Light")
-        Assert.Equal({"language=en", "update_server=http://127.0.0.1:1/?a=b", "difficulty=2 – Light"}, File.ReadAllLines(Main.SettingsFile))
+        Expect("[notify] Difficulty changed to: 3 – Medium")
+        Assert.Equal({"language=en", "update_server=http://127.0.0.1:1/?a=b", "difficulty=3 – Medium"}, File.ReadAllLines(Main.SettingsFile))
     End Sub
 
     <Fact>

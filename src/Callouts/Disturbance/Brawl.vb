@@ -207,9 +207,10 @@ Namespace Callouts.Disturbance
             Dim distance As Double
             Do
                 angle = rnd.NextDouble() * Math.PI * 2
-                ' Rejects directions within 45 degrees of the heading, wrapping past 360. Example:
-                ' angle 350, heading 10 gives 340, folded to 20, so it is rejected.
-                relativeAngle = Math.Abs((angle * 180 / Math.PI) - playerHeading)
+                ' Rejects directions within 45 degrees of the heading, wrapping past 360. The angle
+                ' counts from east and the heading from north, so the heading is turned by 90
+                ' first. Example: angle 80, heading 350 gives 80 - 80 = 0, so it is rejected.
+                relativeAngle = Math.Abs((angle * 180 / Math.PI) - (playerHeading + 90) Mod 360)
                 If relativeAngle > 180 Then relativeAngle = 360 - relativeAngle
                 ' Distance is uniform between minDistance and maxDistance, here 500 to 2000.
                 distance = minDistance + rnd.NextDouble() * (maxDistance - minDistance)

@@ -80,9 +80,9 @@ Public Class BridgeAttack
     Public Overrides Function OnCalloutAccepted() As Boolean
         Try
             Game.DisplayNotification(i18n.GetText("bridgeattack_start", Difficulty))
-            ' The nearest spawn is chosen again from the player's current position, and this
-            ' choice decides the peds and the route blip.
-            Dim chosen = BridgeSpawns.OrderBy(Function(b) b.Location.DistanceTo(Player.Position)).First()
+            ' The announced bridge is found again by its position, and this choice decides the
+            ' peds and the route blip.
+            Dim chosen = BridgeSpawns.OrderBy(Function(b) b.Location.DistanceTo(Me.CalloutPosition)).First()
             For i As Integer = 0 To chosen.PedPositions.Count - 1
                 Dim attackerPos As Vector3 = chosen.PedPositions(i).Item1
                 Dim attackerHeading As Single = chosen.PedPositions(i).Item2
@@ -297,10 +297,10 @@ Public Class BridgeAttack
                     NativeFunction.CallByName(Of Boolean)("SMASH_VEHICLE_WINDOW", CUInt(vehicle.Handle), 0)
                 End If
                 If rnd.NextDouble() < 0.6 Then
-                    NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CUInt(vehicle.Handle), 8000, "NORMAL", False)
+                    NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CUInt(vehicle.Handle), 8000, Game.GetHashKey("NORMAL"), False)
                 End If
                 If rnd.NextDouble() < 0.4 Then
-                    NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CUInt(vehicle.Handle), 3000, "HELDDOWN", False)
+                    NativeFunction.CallByName(Of Boolean)("START_VEHICLE_HORN", CUInt(vehicle.Handle), 3000, Game.GetHashKey("HELDDOWN"), False)
                 End If
             Next
 

@@ -920,7 +920,7 @@ Namespace Callouts.Traffic
                 If Not calloutActive OrElse dogRescued OrElse dogDied Then Return
 
                 ' This is set before the owner spawns, so H stays blocked while the owner walks
-                ' over. It is reset only if the owner fails to arrive.
+                ' over. It is reset if the owner fails to spawn or to arrive.
                 ownerAlreadyContacted = True
 
                 Game.DisplayNotification(
@@ -993,12 +993,15 @@ Namespace Callouts.Traffic
                 Dim ownerModels As String() = New String() _
                 {"a_m_m_business_01", "a_f_m_business_02", "a_m_y_business_01", "a_f_y_business_01", "a_m_m_bevhills_01", "a_f_y_bevhills_01", "a_m_y_hipster_01", "a_f_y_hipster_02"}
 
+                ' An owner who came too late earlier is released before the new one replaces him.
+                SafeDismissPed(ownerPed)
                 ownerPed = New Ped(ownerModels(rnd.Next(ownerModels.Length)), safePos, 0.0F)
 
                 If Not PedExistsSafe(ownerPed) Then
                     Game.DisplayNotification(
                         GetTextSafe("dog_rescue_owner_spawn_failed", "~r~The owner could not arrive.")
                     )
+                    ownerAlreadyContacted = False
                     Return
                 End If
 
@@ -1063,6 +1066,7 @@ Namespace Callouts.Traffic
 
             Catch ex As Exception
                 Game.LogTrivial("[DogRescue] SpawnOwnerAndSendToVehicle: " & ex.Message)
+                ownerAlreadyContacted = False
             End Try
         End Sub
 

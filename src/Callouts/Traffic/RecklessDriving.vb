@@ -108,9 +108,11 @@ Namespace Callouts.Traffic
         Private Sub MonitorSuspectBehavior()
             Try
                 While CalloutActive
-                    ' If either entity no longer exists, the loop stops without calling
-                    ' EndCallout.
-                    If Not CalloutPed.Exists() OrElse Not CalloutVehicle.Exists() Then Exit While
+                    ' If either entity no longer exists, the callout ends.
+                    If Not CalloutPed.Exists() OrElse Not CalloutVehicle.Exists() Then
+                        EndCallout()
+                        Exit While
+                    End If
 
                     ' The pursuit is created only once, on the first tick the player is within 100
                     ' units. PursuitStarted blocks any later attempt.
@@ -133,6 +135,7 @@ Namespace Callouts.Traffic
                 End While
             Catch ex As Exception
                 Game.LogTrivial("[GarmeMexs - RecklessDriving] Error in MonitorSuspectBehavior! " & ex.Message)
+                If CalloutActive Then EndCallout()
             End Try
         End Sub
 
@@ -253,7 +256,7 @@ Namespace Callouts.Traffic
 
         ''' <summary>
         ''' The probes run 20 units along the world X and Y axes, not the vehicle's axes. A probe
-        ''' counts when the street point nearest to it lies within 15 units of the position. Three
+        ''' counts when the street point nearest to it lies within 15 units of the probe. Three
         ''' or more counts mean an intersection.
         ''' </summary>
         Private Function IsNearIntersection(position As Vector3) As Boolean
@@ -264,10 +267,10 @@ Namespace Callouts.Traffic
 
             Dim streetDirections As Integer = 0
 
-            If World.GetNextPositionOnStreet(dir1).DistanceTo(position) < 15 Then streetDirections += 1
-            If World.GetNextPositionOnStreet(dir2).DistanceTo(position) < 15 Then streetDirections += 1
-            If World.GetNextPositionOnStreet(dir3).DistanceTo(position) < 15 Then streetDirections += 1
-            If World.GetNextPositionOnStreet(dir4).DistanceTo(position) < 15 Then streetDirections += 1
+            If World.GetNextPositionOnStreet(dir1).DistanceTo(dir1) < 15 Then streetDirections += 1
+            If World.GetNextPositionOnStreet(dir2).DistanceTo(dir2) < 15 Then streetDirections += 1
+            If World.GetNextPositionOnStreet(dir3).DistanceTo(dir3) < 15 Then streetDirections += 1
+            If World.GetNextPositionOnStreet(dir4).DistanceTo(dir4) < 15 Then streetDirections += 1
 
             Return streetDirections >= 3
         End Function
