@@ -129,6 +129,16 @@ Public Class CalloutTests
     End Sub
 
     <Fact>
+    Public Sub ActiveShooterEndedBeforeArrivalSpawnsNobody()
+        Start()
+        Dim offered = Offer("ActiveShooter", "accept")
+        Run("end", "goto " & offered.Substring(offered.LastIndexOf("(") + 1).TrimEnd(")"c).Replace(",", ""), "wait 2", "list")
+        Expect("[callout] ActiveShooter ended")
+        Assert.Empty(Others())
+        ExpectNone(" route")
+    End Sub
+
+    <Fact>
     Public Sub TractorDrivesToItsFirstWaypointAndEndsWhenRemoved()
         Start()
         Offer("TractorOnHighway", "accept")

@@ -85,6 +85,9 @@ Namespace Callouts.Disturbance
 
         Private Sub SpawnBrawlParticipants(count As Integer)
             For i = 0 To count - 1
+                ' End has already dismissed the fighters and deleted their blips once the callout
+                ' ended, so nothing more is spawned or marked.
+                If Not calloutActive Then Exit Sub
                 Dim modelName As String
                 If rnd.Next(0, 2) = 0 Then
                     modelName = "a_m_m_skater_01"
@@ -102,6 +105,7 @@ Namespace Callouts.Disturbance
                     participant.IsPersistent = True
                     peds.Add(participant)
                     GameFiber.Sleep(500)
+                    If Not calloutActive Then Exit Sub
                     Dim pedBlip As Blip = participant.AttachBlip()
                     pedBlip.Color = Color.Orange
                     pedBlip.Scale = 0.8F

@@ -58,12 +58,19 @@ Namespace Callouts.Terror
             Return MyBase.OnCalloutAccepted()
         End Function
 
+        Public Overrides Sub [End]()
+            ' Clearing the flag stops every loop, so nothing spawns after the callout has ended.
+            calloutActive = False
+            If routeBlip IsNot Nothing AndAlso routeBlip.Exists Then routeBlip.Delete()
+            MyBase.End()
+        End Sub
+
         Private Sub MonitorApproachAndSpawn()
             While calloutActive
                 GameFiber.Sleep(1000)
                 ' Spawning waits until the player is within 150 units. The check runs once a
                 ' second and happens only once, because the loop exits after it.
-                If Game.LocalPlayer.Character.Position.DistanceTo(CalloutPosition) <= 150 Then
+                If calloutActive AndAlso Game.LocalPlayer.Character.Position.DistanceTo(CalloutPosition) <= 150 Then
                     If routeBlip IsNot Nothing AndAlso routeBlip.Exists Then
                         routeBlip.Delete()
                     End If
