@@ -9,7 +9,7 @@ Namespace Callouts.Traffic
     ''' <summary>
     ''' Spawns one car or a mass spot and closes once the cars are gone or moved away.
     ''' </summary>
-    <CalloutInfo("IllegalParking", CType(3, CalloutProbability))>
+    <CalloutInfo("IllegalParking", CalloutProbability.Medium)>
     Public Class IllegalParking
         Inherits Callout
 

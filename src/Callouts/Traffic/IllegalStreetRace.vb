@@ -10,7 +10,7 @@ Namespace Callouts.Traffic
     ''' Spawns racers around a street point, starts a pursuit when the player comes within 100
     ''' units, and ends once every driver is out.
     ''' </summary>
-    <CalloutInfo("IllegalStreetRace", CType(2, CalloutProbability))>
+    <CalloutInfo("IllegalStreetRace", CalloutProbability.Low)>
     Public Class IllegalStreetRace
         Inherits Callout
 
