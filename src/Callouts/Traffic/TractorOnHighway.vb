@@ -352,7 +352,7 @@ Public Class TractorOnHighway
         GameFiber.StartNew(
             Sub()
                 While calloutActive AndAlso tractor IsNot Nothing AndAlso tractor.Exists
-                    Dim hornThreshold = tractor.Position
+                    Dim tractorPosition = tractor.Position
                     Dim allVehicles = World.GetAllVehicles()
 
                     For Each nearbyVehicle In allVehicles
@@ -362,7 +362,7 @@ Public Class TractorOnHighway
                         If nearbyVehicle Is tractor OrElse nearbyVehicle Is Rage.Game.LocalPlayer.Character.CurrentVehicle Then Continue For
                         ' A vehicle qualifies when it is within 20 m and behind the tractor, and
                         ' then gets a 50% chance on each scan.
-                        If nearbyVehicle.Position.DistanceTo(hornThreshold) < 20 AndAlso IsBehind(nearbyVehicle, tractor) AndAlso rnd.NextDouble() < 0.5 Then
+                        If nearbyVehicle.Position.DistanceTo(tractorPosition) < 20 AndAlso IsBehind(nearbyVehicle, tractor) AndAlso rnd.NextDouble() < 0.5 Then
                             GameFiber.StartNew(
                                 Sub()
                                     Try
