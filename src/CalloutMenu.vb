@@ -942,8 +942,7 @@ Public Class CalloutMenu
             End If
 
             ' Blip ausblenden
-            Dim localBlip As Int32 = towTruckBlip
-            NativeFunction.CallByName(Of Boolean)("SET_BLIP_DISPLAY", localBlip, 0)
+            NativeFunction.CallByName(Of Boolean)("SET_BLIP_DISPLAY", towTruckBlip, 0)
 
         Catch ex As Exception
             Game.LogTrivial("[GarmeMexs - Tow Truck]: Error Remove Blip " & ex.Message)

@@ -169,8 +169,7 @@ Namespace Callouts.Terror
                 Dim offsetY As Single = rnd.Next(-20, 21)
                 Dim victimPos As Vector3 = New Vector3(CalloutPosition.X + offsetX, CalloutPosition.Y + offsetY, CalloutPosition.Z)
                 victimPos = GetSafePosition(victimPos)
-                Dim model As String = "a_m_m_business_01"
-                Dim modelRef As New Model(model)
+                Dim modelRef As New Model("a_m_m_business_01")
                 ' A victim whose model fails to load is skipped, so fewer victims than victimCount
                 ' may appear.
                 If RequestModel(modelRef) Then
@@ -341,7 +340,7 @@ Namespace Callouts.Terror
                 ' fought.
                 If amokPed.Position.DistanceTo(target.Position) > shootingRange Then
                     NativeFunction.CallByName(Of Boolean)("TASK_FOLLOW_NAV_MESH_TO_COORD", amokPed.Handle.Value,
-                                                          CSng(target.Position.X), CSng(target.Position.Y), CSng(target.Position.Z),
+                                                          target.Position.X, target.Position.Y, target.Position.Z,
                                                           desiredCombatRange, -1, 0.0F, True, 0.0F)
                 Else
                     Try
