@@ -747,7 +747,7 @@ Namespace Callouts.Traffic
 
                 ' This is called directly, not on a new fiber, so the radio sequence runs on this
                 ' fiber. Its Finally block is what clears ownerSearchRunning on the success path.
-                RadioPlateCheckFiber(enteredPlate, realPlate, plateCorrect)
+                RadioPlateCheck(enteredPlate, realPlate, plateCorrect)
             Catch ex As Exception
                 ' The flag is cleared on failure so that H can start a new search.
                 ownerSearchRunning = False
@@ -828,7 +828,7 @@ Namespace Callouts.Traffic
             End Try
         End Function
 
-        Private Sub RadioPlateCheckFiber(ByVal enteredPlate As String, ByVal realPlate As String, ByVal plateCorrect As Boolean)
+        Private Sub RadioPlateCheck(ByVal enteredPlate As String, ByVal realPlate As String, ByVal plateCorrect As Boolean)
             Try
                 If Not calloutActive OrElse dogRescued OrElse dogDied Then Return
 
@@ -866,7 +866,7 @@ Namespace Callouts.Traffic
                 End If
 
             Catch ex As Exception
-                Game.LogTrivial("[DogRescue] RadioPlateCheckFiber: " & ex.Message)
+                Game.LogTrivial("[DogRescue] RadioPlateCheck: " & ex.Message)
             Finally
                 ownerSearchRunning = False
                 ' Tasks are cleared in Finally so the 6.5 s radio animation stops whether the
