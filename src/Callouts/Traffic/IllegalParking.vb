@@ -144,12 +144,12 @@ Namespace Callouts.Traffic
 
                 If scenarioType = ParkingScenario.OneVehicle Then
                     ' One-Vehicle-Szenario
-                    Dim vm = GetRandomValidVehicleModel()
-                    If Not vm.IsValid Then Return False
+                    Dim vehicleModel = GetRandomValidVehicleModel()
+                    If Not vehicleModel.IsValid Then Return False
 
                     ' Heading is a whole degree from 0 to 359.
-                    Dim hd As Single = rnd.Next(0, 360)
-                    CalloutVehicle = New Vehicle(vm, SpawnPoint, hd)
+                    Dim heading As Single = rnd.Next(0, 360)
+                    CalloutVehicle = New Vehicle(vehicleModel, SpawnPoint, heading)
                     CalloutVehicle.IsPersistent = True
                     CalloutVehicle.IsEngineOn = False
 
@@ -163,9 +163,9 @@ Namespace Callouts.Traffic
                         ' Each slot is filled with a one-in-two chance, so a four-slot spot yields
                         ' zero to four cars. A model failing IsValid also leaves its slot empty.
                         If rnd.Next(0, 2) = 1 Then
-                            Dim vm = GetRandomValidVehicleModel()
-                            If vm.IsValid Then
-                                Dim v As New Vehicle(vm, item.Item1, item.Item2)
+                            Dim vehicleModel = GetRandomValidVehicleModel()
+                            If vehicleModel.IsValid Then
+                                Dim v As New Vehicle(vehicleModel, item.Item1, item.Item2)
                                 v.IsPersistent = True
                                 v.IsEngineOn = False
                                 CalloutVehicles.Add(v)
@@ -288,12 +288,12 @@ Namespace Callouts.Traffic
         End Sub
 
         Private Function GetRandomValidVehicleModel() As Model
-            Dim md As String = VehicleModels(rnd.Next(VehicleModels.Length))
+            Dim modelName As String = VehicleModels(rnd.Next(VehicleModels.Length))
             ' A valid model is loaded before it is returned; otherwise "sultan" is used.
-            Dim ret = New Model(md)
-            If ret.IsValid Then
-                ret.Load()
-                Return ret
+            Dim vehicleModel = New Model(modelName)
+            If vehicleModel.IsValid Then
+                vehicleModel.Load()
+                Return vehicleModel
             End If
             ' Fallback
             Return New Model("sultan")
@@ -304,9 +304,9 @@ Namespace Callouts.Traffic
             Do
                 ' Up to five tries, yielding the fiber between them. Vector3.Zero signals that all
                 ' of them failed.
-                Dim tmp = World.GetNextPositionOnStreet(Game.LocalPlayer.Character.Position.Around(500.0F))
-                If tmp <> Vector3.Zero Then
-                    Return tmp
+                Dim candidate = World.GetNextPositionOnStreet(Game.LocalPlayer.Character.Position.Around(500.0F))
+                If candidate <> Vector3.Zero Then
+                    Return candidate
                 End If
                 GameFiber.Yield()
                 attempt += 1
