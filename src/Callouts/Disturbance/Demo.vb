@@ -477,10 +477,10 @@ Namespace Callouts.Disturbance
                                                ' Each waypoint has a 90-second cap. A ped that
                                                ' cannot get within 2.5 m moves on to the next point
                                                ' instead of waiting forever.
-                                               Dim ep As Integer = CInt(Game.GameTime + 90000L)
+                                               Dim waitUntil As Integer = CInt(Game.GameTime + 90000L)
                                                While walker.Exists() AndAlso calloutActive AndAlso
                                                      walker.Position.DistanceTo(walkPt) > 2.5F AndAlso
-                                                     Game.GameTime < ep
+                                                     Game.GameTime < waitUntil
                                                    If Not demoEscalated Then
                                                        ' Walk orders are re-issued only while the march is
                                                        ' peaceful. Once demoEscalated is set they stop, so
@@ -534,10 +534,10 @@ Namespace Callouts.Disturbance
                                                NativeFunction.CallByName(Of Boolean)("TASK_FOLLOW_NAV_MESH_TO_COORD",
                                                    cop.Handle.Value, pos.X, pos.Y, pos.Z,
                                                    WalkSpeed, -1, 0.5F, False, 0.0F)
-                                               Dim ep2 As Integer = CInt(Game.GameTime + 90000L)
+                                               Dim waitUntil As Integer = CInt(Game.GameTime + 90000L)
                                                While cop.Exists() AndAlso calloutActive AndAlso
                                                      cop.Position.DistanceTo(pos) > 2.5F AndAlso
-                                                     Game.GameTime < ep2
+                                                     Game.GameTime < waitUntil
                                                    GameFiber.Sleep(500)
                                                End While
                                            Next
@@ -558,10 +558,10 @@ Namespace Callouts.Disturbance
                                                    leadCarPed.Handle.Value, leadCarVeh.Handle.Value,
                                                    pt.X, pt.Y, pt.Z, 5.0F, 1,
                                                    leadCarVeh.Model.Hash, 786603, 5.0F, False)
-                                               Dim epd As Integer = CInt(Game.GameTime + 90000L)
+                                               Dim waitUntil As Integer = CInt(Game.GameTime + 90000L)
                                                While leadCarVeh.Exists() AndAlso calloutActive AndAlso
                                                      leadCarVeh.Position.DistanceTo(pt) > 5.0F AndAlso
-                                                     Game.GameTime < epd
+                                                     Game.GameTime < waitUntil
                                                    ' A car slower than 0.3 is treated as stalled and
                                                    ' gets its drive order again. Arrival counts within
                                                    ' 5 m, with the same 90-second cap per waypoint.
@@ -592,10 +592,10 @@ Namespace Callouts.Disturbance
                                                    followCarPed.Handle.Value, followCarVeh.Handle.Value,
                                                    pt.X, pt.Y, pt.Z, 5.0F, 1,
                                                    followCarVeh.Model.Hash, 786603, 5.0F, False)
-                                               Dim epd As Integer = CInt(Game.GameTime + 90000L)
+                                               Dim waitUntil As Integer = CInt(Game.GameTime + 90000L)
                                                While followCarVeh.Exists() AndAlso calloutActive AndAlso
                                                      followCarVeh.Position.DistanceTo(pt) > 5.0F AndAlso
-                                                     Game.GameTime < epd
+                                                     Game.GameTime < waitUntil
                                                    If followCarVeh.Speed < 0.3F Then
                                                        NativeFunction.CallByName(Of Boolean)("TASK_VEHICLE_DRIVE_TO_COORD",
                                                            followCarPed.Handle.Value, followCarVeh.Handle.Value,
@@ -693,11 +693,11 @@ Namespace Callouts.Disturbance
             Dim done = 0
             For Each p In peds
                 If done >= numAggr Then Exit For
-                Dim anchor = p
-                If Not anchor.Exists() Then Continue For
+                Dim aggressor = p
+                If Not aggressor.Exists() Then Continue For
                 GameFiber.StartNew(Sub()
                                        Try
-                                           anchor.Tasks.ClearImmediately()
+                                           aggressor.Tasks.ClearImmediately()
                                            Dim target As Ped = Nothing
                                            For Each c In cops
                                                ' Every aggressor attacks the same first living
@@ -708,7 +708,7 @@ Namespace Callouts.Disturbance
                                            If target Is Nothing Then target = Game.LocalPlayer.Character
                                            If target Is Nothing OrElse Not target.Exists() Then Exit Sub
                                            NativeFunction.CallByName(Of Boolean)("TASK_COMBAT_PED",
-                                               anchor.Handle.Value, target.Handle.Value, 0, 16)
+                                               aggressor.Handle.Value, target.Handle.Value, 0, 16)
                                        Catch ex As Exception
                                            Game.LogTrivial("[Demo] EscalateSubset: " & ex.Message)
                                        End Try
