@@ -322,7 +322,7 @@ Public Class CalloutMenu
             Dim trafficJam As Boolean = DetectTrafficJam(towTruck)
 
             ' Track progress
-            If distanceMoved < 0.5F Then
+            If distanceMoved < PROGRESS_THRESHOLD Then
                 ' Progress is measured between consecutive passes. A pass lasts at least 500 ms
                 ' and longer in states that sleep, so 6 stalled passes (NO_PROGRESS_LIMIT) cover 3
                 ' s or more.
@@ -437,7 +437,7 @@ Public Class CalloutMenu
                     ' issued again on every pass while in this state.
                     towDriver.Tasks.DriveToPosition(targetVehicle.Position, TARGET_DISTANCE_THRESHOLD, CType(17039926, VehicleDrivingFlags))
                     ' Bei genug Fortschritt zurück zum normalen Fahren
-                    If distanceMoved >= 0.5F Then
+                    If distanceMoved >= PROGRESS_THRESHOLD Then
                         noProgressCounter = 0
                         state = TowTruckState.Driving
                     End If
