@@ -358,10 +358,8 @@ Public Class CalloutMenu
                         ' Normaler, zielorientierter Drive
                         Dim speed As Single = 35.0F
                         If distanceToTarget < TARGET_DISTANCE_THRESHOLD Then
-                            ' TRAFFICJAM_DISTANCE is used here as a speed, so speed becomes 15
-                            ' inside 40 m. Changing that constant also changes this approach
-                            ' speed.
-                            speed = TRAFFICJAM_DISTANCE
+                            ' Inside 40 m the truck slows to 15.
+                            speed = 15.0F
                             NativeFunction.CallByName(Of Boolean)("SET_VEHICLE_SIREN", CUInt(towTruck.Handle), True)
                         Else
                             speed = 35.0F
@@ -401,9 +399,7 @@ Public Class CalloutMenu
                     ' Vector3.Zero means no street position was found. The state returns to
                     ' Driving in either case.
                     If avoidDestination <> Vector3.Zero Then
-                        ' TRAFFICJAM_DISTANCE (15) serves as the detour speed, so editing the
-                        ' traffic jam range also changes how fast the truck swerves.
-                        towDriver.Tasks.DriveToPosition(avoidDestination, TRAFFICJAM_DISTANCE, CType(4, VehicleDrivingFlags))
+                        towDriver.Tasks.DriveToPosition(avoidDestination, 15.0F, CType(4, VehicleDrivingFlags))
                         GameFiber.Sleep(3000)
                     End If
                     ' Zurück zum normalen Fahren
@@ -422,9 +418,7 @@ Public Class CalloutMenu
                         ' Versuche einen kleinen Spurwechsel
                         Dim alternativeRoute = ComputeSmallLaneChange(towTruck)
                         If alternativeRoute <> Vector3.Zero Then
-                            ' OBSTACLE_CHECK_DISTANCE (10) is passed as the lane change speed,
-                            ' which ties this speed to the obstacle scan range.
-                            towDriver.Tasks.DriveToPosition(alternativeRoute, OBSTACLE_CHECK_DISTANCE, CType(516, VehicleDrivingFlags))
+                            towDriver.Tasks.DriveToPosition(alternativeRoute, 10.0F, CType(516, VehicleDrivingFlags))
                             GameFiber.Sleep(3000)
                         End If
                         state = TowTruckState.Driving
@@ -433,9 +427,8 @@ Public Class CalloutMenu
                 Case TowTruckState.Emergency
                     ' Notfall: direkt zum Ziel fahren
                     towDriver.Tasks.Clear()
-                    ' TARGET_DISTANCE_THRESHOLD (40) is the emergency drive speed. The task is
-                    ' issued again on every pass while in this state.
-                    towDriver.Tasks.DriveToPosition(targetVehicle.Position, TARGET_DISTANCE_THRESHOLD, CType(17039926, VehicleDrivingFlags))
+                    ' The task is issued again on every pass while in this state.
+                    towDriver.Tasks.DriveToPosition(targetVehicle.Position, 40.0F, CType(17039926, VehicleDrivingFlags))
                     ' Bei genug Fortschritt zurück zum normalen Fahren
                     If distanceMoved >= PROGRESS_THRESHOLD Then
                         noProgressCounter = 0
@@ -661,7 +654,7 @@ Public Class CalloutMenu
             towTruck.Driver.Tasks.Clear()
             ' 1) Zum Zwischenziel
             If intermediatePos <> Vector3.Zero Then
-                towTruck.Driver.Tasks.DriveToPosition(intermediatePos, OBSTACLE_CHECK_DISTANCE, CType(5, VehicleDrivingFlags))
+                towTruck.Driver.Tasks.DriveToPosition(intermediatePos, 10.0F, CType(5, VehicleDrivingFlags))
                 GameFiber.Sleep(3000)
             End If
             ' 2) Zum gewählten Ziel
@@ -814,10 +807,10 @@ Public Class CalloutMenu
             If towTruck.Driver.Exists() Then
                 towTruck.Driver.Tasks.Clear()
                 ' Zum Zwischenziel
-                towTruck.Driver.Tasks.DriveToPosition(intermediatePos, OBSTACLE_CHECK_DISTANCE, CType(1, VehicleDrivingFlags))
+                towTruck.Driver.Tasks.DriveToPosition(intermediatePos, 10.0F, CType(1, VehicleDrivingFlags))
                 GameFiber.Sleep(3000)
                 ' Zur zufälligen Position
-                towTruck.Driver.Tasks.DriveToPosition(rndArea, TARGET_DISTANCE_THRESHOLD - 20, CType(1, VehicleDrivingFlags))
+                towTruck.Driver.Tasks.DriveToPosition(rndArea, 20.0F, CType(1, VehicleDrivingFlags))
                 GameFiber.Sleep(3000)
                 ' Weiter geradeaus
                 towTruck.Driver.Tasks.DriveToPosition(forward, 30.0F, CType(1, VehicleDrivingFlags))
