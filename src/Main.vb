@@ -105,7 +105,7 @@ Public Class Main
             End Try
             Game.DisplayNotification(Language.GetText("notify_loaded_menu") & " " & KeyBind)
             Try
-                RegisterTrafficCallouts()
+                RegisterCallouts()
             Catch ex As Exception
                 Game.LogTrivial("[GarmeMexs - Main] Error registering callouts: " & ex.Message)
             End Try
@@ -113,7 +113,7 @@ Public Class Main
             Game.LogTrivial("[GarmeMexs - Main] Player is off-duty. Callouts are not registered.")
         End If
     End Sub
-    Private Shared Sub RegisterTrafficCallouts()
+    Private Shared Sub RegisterCallouts()
         ' One try covers the whole list, so an exception stops the remaining registrations while
         ' earlier ones stay registered.
         Try
