@@ -452,7 +452,7 @@ Public Class CalloutMenu
             Me.OptimizeTowTruckRoute(towTruck, targetVehicle)
         Else
             Game.DisplayNotification("Coupling failed.")
-            RemoveTowTruckBlip(towTruck)
+            HideTowTruckBlip(towTruck)
         End If
 
         ' Blinker aus
@@ -782,7 +782,7 @@ Public Class CalloutMenu
             Game.LogTrivial("[GarmeMexs - Tow Truck] Vehicle successfully coupled (FRONT)!")
 
             ' Blip ausblenden
-            RemoveTowTruckBlip(towTruck)
+            HideTowTruckBlip(towTruck)
 
             Game.DisplayNotification("[GarmeMexs - Tow Truck] Vehicle successfully coupled.")
 
@@ -927,7 +927,7 @@ Public Class CalloutMenu
         End If
     End Sub
 
-    Private Sub RemoveTowTruckBlip(towTruck As Vehicle)
+    Private Sub HideTowTruckBlip(towTruck As Vehicle)
         Try
             If towTruckBlip = 0 Then
                 Game.LogTrivial("Warnung: Kein gültiger Blip vorhanden.")
